@@ -185,10 +185,10 @@ Public Class frmMain
                         ScriviLog("Errore nella cancellazione del file remoto: " & ex.Message)
                     End Try
                 End If
+                ScriviLog("File Importato Correttamente")
             Catch ex As Exception
                 ScriviLog("Errore nella Ricezione: " & ex.Message)
             End Try
-            ScriviLog("File Importato Correttamente")
         Else
             ScriviLog("Nessuna File da Ricevere presente sul Terminale (" & mobileFile & ")")
         End If
@@ -223,10 +223,10 @@ Public Class frmMain
                         ScriviLog("Errore nella cancellazione del file sul PC: " & ex.Message)
                     End Try
                 End If
+                ScriviLog("File Trasmesso Correttamente")
             Catch ex As Exception
                 ScriviLog("Errore nella Trasmissione: " & ex.Message)
             End Try
-            ScriviLog("File Trasmesso Correttamente")
         Else
             ScriviLog("Nessuna File da Trasmettere presente sul PC (" & desktopFile & ")")
         End If

@@ -94,6 +94,7 @@ Public Class ProgrammaTest
         Assert.Equal("vecchio B", File.ReadAllText(Path.Combine(PC, "b.txt")))
         Assert.True(File.Exists(Path.Combine(Palmare, "b.txt")))
         Assert.Single(log, Function(r) r.StartsWith("Errore nella Ricezione: "))
+        Assert.Equal(2, log.Count(Function(r) r = "File Importato Correttamente"))
         Assert.Contains(log, Function(r) r.StartsWith("Nessuna File da Ricevere presente sul Terminale (") AndAlso r.Contains("c.txt"))
         ' la voce vuota e' saltata e la voce dopo di lei usa ancora le sue impostazioni
         Assert.False(File.Exists(Path.Combine(PC, "vuoto.txt")))
@@ -129,6 +130,7 @@ Public Class ProgrammaTest
         Assert.Equal("vecchio B", File.ReadAllText(Path.Combine(Palmare, "b.txt")))
         Assert.True(File.Exists(Path.Combine(PC, "b.txt")))
         Assert.Single(log, Function(r) r.StartsWith("Errore nella Trasmissione: "))
+        Assert.Equal(1, log.Count(Function(r) r = "File Trasmesso Correttamente"))
         Assert.Contains(log, Function(r) r.StartsWith("Nessuna File da Trasmettere presente sul PC (") AndAlso r.Contains("c.txt"))
     End Sub
 
