@@ -83,8 +83,7 @@ Public Class frmMain
             If ChiusuraAutomatica Then Me.Close()
 
         Else
-            Dim result As Object = VerificaConnessione()
-            If CBool(result) Then
+            If VerificaConnessione() Then
                 ' connessione eseguita
                 Me.TimerConn.Enabled = False
                 ' StoTrasferendo is reset only in Load, so the transfer runs at most once per
